@@ -40,11 +40,11 @@ Module Module1
             Manual_Processing()
 
             clslog.Writelog("Ende Dimension-Transfer")
-            If clslog.errormailtext <> "" Then
-                send_mail()
-            End If
         Else
             clslog.Writelog("Verarbeitung mit Fehlercode " & Process_Step.ToString & " abgebrochen")
+        End If
+        If clslog.errormailtext <> "" Then
+            send_mail()
         End If
 
     End Sub
@@ -82,7 +82,7 @@ Module Module1
 
             Loop
             FileClose(2)
-            Rename(My.Settings.Manual_Processing_File, My.Settings.Manual_Processing_File & "_" & Date.Now.ToString("yyyyMMdd_ HHmmss") & ".done")
+            File.Move(My.Settings.Manual_Processing_File, My.Settings.Manual_Processing_File & "_" & Date.Now.ToString("yyyyMMdd_ HHmmss") & ".done")
 
         End If
     End Sub
@@ -411,7 +411,7 @@ Module Module1
 
     Public Function ApplicationPath() As String
 
-        Return IO.Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly.Location) & "\"
+        Return IO.Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly.Location) & IO.Path.DirectorySeparatorChar
     End Function
 
 
