@@ -6,9 +6,10 @@ Public Class clslog
     Public errormailtext As String = ""
 
     Public Sub Writelog(ByVal text As String)
-        Dim line As String = Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & text
+        Dim now As Date = Date.Now
+        Dim line As String = now.ToString("yyyy-MM-dd HH:mm:ss") & " " & text
         Console.WriteLine(line)
-        IO.File.AppendAllText(ApplicationPath() & "Log_" & Date.Now.ToString("yyyyMMdd") & ".log", line & Environment.NewLine)
+        IO.File.AppendAllText(ApplicationPath() & "Log_" & now.ToString("yyyyMMdd") & ".log", line & Environment.NewLine)
         If text.Contains("Fehler") Then
             errormailtext &= line & Environment.NewLine
         End If

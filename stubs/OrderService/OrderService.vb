@@ -37,25 +37,31 @@ Public Module OrderService
     End Function
 
     Private Sub Answer(context As HttpListenerContext, data As String, token As String)
-        Dim request As HttpListenerRequest = context.Request
-        Dim body As Byte() = Nothing
-        Dim path As String = request.Url.AbsolutePath
-        If request.Headers("Authorization") <> "Bearer " & token Then
+        If context.Request.Headers("Authorization") <> "Bearer " & token Then
             context.Response.StatusCode = 401
-        ElseIf path = "/api/orders" Then
-            body = Text.Encoding.UTF8.GetBytes(ListOrders(data, request.QueryString("status"), Date.Parse(request.QueryString("modifiedSince"))))
-        ElseIf path.StartsWith("/api/") Then
-            Dim folder As String = IO.Path.Combine(data, IO.Path.GetDirectoryName(path.Substring(5)))
-            Dim found As String = If(Directory.Exists(folder), Directory.GetFiles(folder, IO.Path.GetFileName(path) & ".*").FirstOrDefault(), Nothing)
-            If found IsNot Nothing Then body = File.ReadAllBytes(found)
-        End If
-        If body IsNot Nothing Then
-            context.Response.OutputStream.Write(body, 0, body.Length)
-        ElseIf context.Response.StatusCode = 200 Then
-            context.Response.StatusCode = 404
+        Else
+            Dim body As Byte() = Find(data, context.Request)
+            If body Is Nothing Then
+                context.Response.StatusCode = 404
+            Else
+                context.Response.OutputStream.Write(body, 0, body.Length)
+            End If
         End If
         context.Response.Close()
     End Sub
+
+    ''' <summary>What the request asks for, or Nothing where the data folder has no such thing.</summary>
+    Private Function Find(data As String, request As HttpListenerRequest) As Byte()
+        Dim path As String = request.Url.AbsolutePath
+        If path = "/api/orders" Then
+            Return Text.Encoding.UTF8.GetBytes(ListOrders(data, request.QueryString("status"), Date.Parse(request.QueryString("modifiedSince"))))
+        ElseIf path.StartsWith("/api/") Then
+            Dim folder As String = IO.Path.Combine(data, IO.Path.GetDirectoryName(path.Substring(5)))
+            Dim found As String = If(Directory.Exists(folder), Directory.GetFiles(folder, IO.Path.GetFileName(path) & ".*").FirstOrDefault(), Nothing)
+            If found IsNot Nothing Then Return File.ReadAllBytes(found)
+        End If
+        Return Nothing
+    End Function
 
     Private Function ListOrders(data As String, status As String, since As Date) As String
         Dim content As New JArray()
