@@ -88,27 +88,33 @@ Module Module1
     End Sub
 
     Function Check_TKB_Archivierung(ByVal ID As Integer) As Boolean
-        Dim Urlstr As String = My.Settings.BaseURL + "/" + My.Settings.Orders + "/" + Orders.content(ID).id + "/attributes"
-        Dim request_Attributes As HttpWebRequest = TryCast(HttpWebRequest.Create(Urlstr), HttpWebRequest)
-        request_Attributes.Method = "GET"
-        request_Attributes.Headers.Add(HttpRequestHeader.Authorization, "Bearer " & My.Settings.Token)
+        Try
+            Dim Urlstr As String = My.Settings.BaseURL + "/" + My.Settings.Orders + "/" + Orders.content(ID).id + "/attributes"
+            Dim request_Attributes As HttpWebRequest = TryCast(HttpWebRequest.Create(Urlstr), HttpWebRequest)
+            request_Attributes.Method = "GET"
+            request_Attributes.Headers.Add(HttpRequestHeader.Authorization, "Bearer " & My.Settings.Token)
 
-        If My.Settings.HOST <> "" Then request_Attributes.Host = My.Settings.HOST
+            If My.Settings.HOST <> "" Then request_Attributes.Host = My.Settings.HOST
 
-        Dim AttributesString As String = ""
-        Using response As HttpWebResponse = TryCast(request_Attributes.GetResponse, HttpWebResponse)
-            Using reader As New StreamReader(response.GetResponseStream())
-                AttributesString = reader.ReadToEnd()
+            Dim AttributesString As String = ""
+            Using response As HttpWebResponse = TryCast(request_Attributes.GetResponse, HttpWebResponse)
+                Using reader As New StreamReader(response.GetResponseStream())
+                    AttributesString = reader.ReadToEnd()
+                End Using
+                Attributes = JsonConvert.DeserializeObject(Of clsAttributes.Root)(AttributesString)
             End Using
-            Attributes = JsonConvert.DeserializeObject(Of clsAttributes.Root)(AttributesString)
-        End Using
 
-        For i As Integer = 0 To Attributes.attributes.count - 1
-            If Attributes.attributes(i).key = "TKB_Archivierung" And Attributes.attributes(i).value = "Ja" Then
-                Return True
-            End If
-        Next
-        Return False
+            For i As Integer = 0 To Attributes.attributes.count - 1
+                If Attributes.attributes(i).key = "TKB_Archivierung" And Attributes.attributes(i).value = "Ja" Then
+                    Return True
+                End If
+            Next
+            Return False
+        Catch ex As Exception
+            clslog.Writelog("Check_TKB_Archivierung Fehler:" & ex.Message)
+            haserror = True
+            Return False
+        End Try
     End Function
 
     Function get_user_data(ByVal type As String) As String
@@ -141,9 +147,7 @@ Module Module1
             FileOpen(1, My.Settings.TimeParam, OpenMode.Input)
             Input(1, Selectiontime)
             FileClose(1)
-            FileOpen(1, My.Settings.TimeParam, OpenMode.Output)
-            WriteLine(1, Now.ToString("s"))
-            FileClose(1)
+            Dim Newtime As String = Now.ToString("s")
 
             clslog.Writelog("Finished Orders seit " & Selectiontime)
             ServicePointManager.Expect100Continue = True
@@ -164,6 +168,9 @@ Module Module1
                 End Using
                 Orders = JsonConvert.DeserializeObject(Of clsOrders.Orders)(OrdersString)
             End Using
+            FileOpen(1, My.Settings.TimeParam, OpenMode.Output)
+            WriteLine(1, Newtime)
+            FileClose(1)
             Return True
         Catch ex As Exception
             clslog.Writelog("Get_Finished_Orders Fehler:" & ex.Message)
@@ -214,6 +221,7 @@ Module Module1
             request_Order = TryCast(HttpWebRequest.Create(Urlstr), HttpWebRequest)
             request_Order.Method = "GET"
             request_Order.Headers.Add(HttpRequestHeader.Authorization, "Bearer " & My.Settings.Token)
+            If My.Settings.HOST <> "" Then request_Order.Host = My.Settings.HOST
             Dim DocumentsString As String = ""
             Using response As HttpWebResponse = TryCast(request_Order.GetResponse, HttpWebResponse)
                 Using reader As New StreamReader(response.GetResponseStream())
@@ -227,6 +235,7 @@ Module Module1
 
             ' load pdf file
             Dim webClient As New System.Net.WebClient()
+            If My.Settings.HOST <> "" Then webClient.Headers.Add(HttpRequestHeader.Host, My.Settings.HOST)
 
             If docname = "" And docid = 0 Then
                 Dim FilerID As String = ""

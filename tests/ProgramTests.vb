@@ -68,8 +68,16 @@ Public Class ProgramTests
         AddOrder("1003", "2026-12-07T10:00:00", "Nein", (5003, "Schlussbericht", "FINAL_VALUATION_REPORT", Nothing))
         AddOrder("1004", "2026-11-30T23:59:59", "Ja", (5004, "Schlussbericht", "FINAL_VALUATION_REPORT", Nothing))
         Dim before As String = Date.Now.ToString("s")
-
-        Dim log As String = Run()
+        ' with the HOST setting, every request must name the stand-in's host, as the URL here does not
+        Dim config As String = Path.Combine(AppContext.BaseDirectory, "LanviRia.dll.config")
+        Dim shipped As String = File.ReadAllText(config)
+        File.WriteAllText(config, shipped.Replace("//localhost:8085/", "//127.0.0.1:8085/").Replace("<value></value>", "<value>localhost:8085</value>"))
+        Dim log As String
+        Try
+            log = Run()
+        Finally
+            File.WriteAllText(config, shipped)
+        End Try
 
         Assert.True(String.CompareOrdinal(File.ReadAllText(Path.Combine(work, "TimeParam.txt")).Trim().Trim(""""c), before) >= 0)
         Assert.Contains("Attribute TKB_Archivierung nicht gesetzt: 1003", log)
@@ -104,22 +112,30 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub Export_EndsWithErrorCode22WithoutAReportAndRefusesANameLeavingTempPath()
+    Public Sub OrderErrors_EndOnlyTheirOrder_NoReportANameLeavingTempPathOrAFailedAttributesRequest()
         File.WriteAllText(Path.Combine(work, "TimeParam.txt"), "2026-12-01T00:00:00")
         AddOrder("3001", "2026-12-05T10:00:00", "Ja", (7001, "Entwurf", "DRAFT", "Vorabzug"))
         AddOrder("3002", "2026-12-05T10:00:00", "Ja", (7002, "/../../ausserhalb", "FINAL_VALUATION_REPORT", Nothing))
+        AddOrder("3003", "2026-12-05T10:00:00", "Ja", (7003, "Schlussbericht", "FINAL_VALUATION_REPORT", Nothing))
+        File.Delete(Path.Combine(data, "orders", "3003", "attributes.json"))
 
         Dim log As String = Run()
 
         Assert.Equal(2, log.Split("Verarbeitung mit Fehlercode 22 abgebrochen").Length - 1)
         Assert.Contains("Get_Details Fehler:Ungültiger Dokumentname", log)
+        Assert.Contains("Check_TKB_Archivierung Fehler:", log)
+        Assert.Contains("Ende Dimension-Transfer", log)
         Assert.False(File.Exists(Path.Combine(work, "ausserhalb.pdf")))
         Assert.Empty(Directory.GetFiles(Path.Combine(work, "dest")))
     End Sub
 
     <Fact>
-    Public Sub ErrorMail_WithoutTimeParam_LogsTheErrorAndMailsIt()
+    Public Sub ErrorMail_WhenTheOrdersRequestFails_LogsAndMailsTheErrorAndKeepsTheSelectionTime()
+        File.WriteAllText(Path.Combine(work, "TimeParam.txt"), "2026-12-01T00:00:00")
+        ' no order folder yet: the stand-in fails the orders request with 500
         Dim log As String = Run()
+
+        Assert.Equal("2026-12-01T00:00:00", File.ReadAllText(Path.Combine(work, "TimeParam.txt")))
 
         Dim errors As String() = log.Split(Environment.NewLine).Where(Function(line) line.Contains("Fehler")).ToArray()
         Assert.Contains("Get_Finished_Orders Fehler:", errors(0))
