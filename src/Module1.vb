@@ -118,7 +118,6 @@ Module Module1
     End Function
 
     Function get_user_data(ByVal type As String) As String
-        Dim tempstr As String
         For i As Integer = 0 To Order.links.count - 1
             If Order.links(i).rel = type Then
                 Dim link As String = Order.links(i).href
@@ -132,8 +131,7 @@ Module Module1
                         uservaluator = reader.ReadToEnd()
                     End Using
                     User = JsonConvert.DeserializeObject(Of clsUser.Root)(uservaluator)
-                    tempstr = User.firstName + " " + User.lastName
-                    Return tempstr
+                    Return User.firstName + " " + User.lastName
                 End Using
             End If
         Next
@@ -154,7 +152,6 @@ Module Module1
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
             Dim FilterStr As String = My.Settings.OrderFilter.Replace("&SelectionTime&", Selectiontime)
-            FilterStr = My.Settings.OrderFilter.Replace("&SelectionTime&", Selectiontime)
             Dim Urlstr As String = My.Settings.BaseURL & "/" & My.Settings.Orders & FilterStr
             Dim request As HttpWebRequest = TryCast(HttpWebRequest.Create(Urlstr), HttpWebRequest)
             request.Method = "GET"
@@ -199,8 +196,7 @@ Module Module1
             If manualid <> "" Then
                 Urlstr = My.Settings.BaseURL & "/" & My.Settings.Orders & "/" & manualid
             Else
-                Dim Orderid As String = My.Settings.BaseURL & "/" & My.Settings.Orders & "/"
-                Urlstr = Orderid + Orders.content(id).id
+                Urlstr = My.Settings.BaseURL & "/" & My.Settings.Orders & "/" & Orders.content(id).id
             End If
 
             Dim request_Order As HttpWebRequest = TryCast(HttpWebRequest.Create(Urlstr), HttpWebRequest)
@@ -341,7 +337,7 @@ Module Module1
             xRoot("dateiname") = Path.GetFileName(filename)
             xRoot("Dateiformat") = "PDF"
             xRoot("Herkunftsapplikation") = "Dimensions"
-            xRoot("AUFTRAGSNR") = Order.id.ToString
+            xRoot("AUFTRAGSNR") = Order.id
             If Not IsNothing(Order.valuationObject.parcelNumber) Then
                 xRoot("Kataster") = Order.valuationObject.parcelNumber
             Else
@@ -356,7 +352,7 @@ Module Module1
             xRoot("plausibilisiert_am") = Order.modificationdate
             xRoot("Status_Vertraege") = "Aktiv"
 
-            Dim Bezeichnung As String = "WD " & Order.id.ToString
+            Dim Bezeichnung As String = "WD " & Order.id
             Dim Addresspart As String
             If Not IsNothing(Order.valuationObject.address.addressline1) Then
                 Addresspart = Order.valuationObject.address.addressline1
