@@ -125,12 +125,12 @@ Module Module1
                 user_Request.Method = "GET"
                 user_Request.Headers.Add(HttpRequestHeader.Authorization, "Bearer " & My.Settings.Token)
                 If My.Settings.HOST <> "" Then user_Request.Host = My.Settings.HOST
-                Dim uservaluator As String = ""
-                Using uservaluatorResponse As HttpWebResponse = TryCast(user_Request.GetResponse, HttpWebResponse)
-                    Using reader As New StreamReader(uservaluatorResponse.GetResponseStream())
-                        uservaluator = reader.ReadToEnd()
+                Dim UserString As String = ""
+                Using response As HttpWebResponse = TryCast(user_Request.GetResponse, HttpWebResponse)
+                    Using reader As New StreamReader(response.GetResponseStream())
+                        UserString = reader.ReadToEnd()
                     End Using
-                    User = JsonConvert.DeserializeObject(Of clsUser.Root)(uservaluator)
+                    User = JsonConvert.DeserializeObject(Of clsUser.Root)(UserString)
                     Return User.firstName + " " + User.lastName
                 End Using
             End If
@@ -234,34 +234,34 @@ Module Module1
             If My.Settings.HOST <> "" Then webClient.Headers.Add(HttpRequestHeader.Host, My.Settings.HOST)
 
             If docname = "" And docid = 0 Then
-                Dim FilerID As String = ""
-                Dim FilerName As String = ""
+                Dim ReportID As String = ""
+                Dim ReportName As String = ""
                 Dim EndID As String = ""
                 Dim EndName As String = ""
-                Dim FilerFound As Boolean = False
+                Dim ReportFound As Boolean = False
                 Dim EndFound As Boolean = False
 
                 For i As Integer = 0 To Documents.content.count - 1
                     If Documents.content(i).documentType = "FINAL_VALUATION_REPORT" Then
-                        FilerFound = True
-                        FilerID = Documents.content(i).fileid.ToString
-                        FilerName = Documents.content(i).name
+                        ReportFound = True
+                        ReportID = Documents.content(i).fileid.ToString
+                        ReportName = Documents.content(i).name
                     End If
-                    Dim tempstr As String = ""
+                    Dim Comment As String = ""
                     If Not IsNothing(Documents.content(i).comments) Then
 
-                        tempstr = Documents.content(i).comments
+                        Comment = Documents.content(i).comments
                     End If
-                    If tempstr = "Final" Then
+                    If Comment = "Final" Then
                         EndFound = True
                         EndID = Documents.content(i).fileid.ToString
                         EndName = Documents.content(i).name
                     End If
                 Next
-                If FilerFound Then
-                    Urlstr = My.Settings.BaseURL & "/" & My.Settings.Orders & "/" & My.Settings.Documents.Replace("&OrderID&", Order.id) & "/" & FilerID
+                If ReportFound Then
+                    Urlstr = My.Settings.BaseURL & "/" & My.Settings.Orders & "/" & My.Settings.Documents.Replace("&OrderID&", Order.id) & "/" & ReportID
                     webClient.Headers.Add(HttpRequestHeader.Authorization, "Bearer " & My.Settings.Token)
-                    filename = filename & FilerName & ".pdf"
+                    filename = filename & ReportName & ".pdf"
                     Check_Temp_File(filename)
                     webClient.DownloadFile(Urlstr, filename)
                     If Write_PRIVETEC08_Struktur(Order.id) = False Then
